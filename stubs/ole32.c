@@ -61,22 +61,20 @@ static uint32_t Release(Obj *o)
     return 0;
 }
 
+static HRESULT hand(Obj *o, Obj **out)
+{
+    AddRef(o);
+    *out = o;
+    return 0;
+}
+
 static HRESULT QueryInterface(Obj *o, const GUID *iid, void **out)
 {
     if (!is(iid, "00000000-0000-0000-C000-000000000046") && !is(iid, o->iid)) {
         *out = NULL;
         return E_NOINTERFACE;
     }
-    AddRef(o);
-    *out = o;
-    return 0;
-}
-
-static HRESULT hand(Obj *o, Obj **out)
-{
-    AddRef(o);
-    *out = o;
-    return 0;
+    return hand(o, (Obj **)out);
 }
 
 #define SLOTS(...) { QueryInterface, AddRef, Release, notimpl, notimpl, notimpl, notimpl, __VA_ARGS__ }
