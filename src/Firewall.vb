@@ -20,10 +20,11 @@ Module Firewall
                 End Using
             End If
             ' Extraction must happen before this call, because openFirewall is the first code that
-            ' uses the interop types. Any failure here or above is swallowed and the program exits
-            ' silently.
+            ' uses the interop types. Any failure here or above ends the program silently, with
+            ' exit code 1.
             openFirewall()
         Catch
+            Environment.ExitCode = 1
         End Try
     End Sub
 

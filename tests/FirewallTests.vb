@@ -3,8 +3,9 @@ Public Class FirewallTests
     Private Shared ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
     Private Shared ReadOnly Stubs As String = Path.GetFullPath(Path.Combine(Bin, "../../../../stubs/bin/Debug/net48"))
 
-    ' Starts tifwmgr.exe in the folder under mono with the README's settings; returns its output.
-    Private Shared Function Start(ByVal folder As String) As String
+    ' Starts tifwmgr.exe in the folder under mono with the README's settings; checks its exit code
+    ' and returns its output.
+    Private Shared Function Start(ByVal folder As String, Optional ByVal exitCode As Integer = 0) As String
         Dim info As New ProcessStartInfo("mono", "tifwmgr.exe")
         info.WorkingDirectory = folder
         info.UseShellExecute = False
@@ -15,6 +16,7 @@ Public Class FirewallTests
         Using p As Process = Process.Start(info)
             Start = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
+            Assert.Equal(exitCode, p.ExitCode)
         End Using
     End Function
 
@@ -50,6 +52,14 @@ Public Class FirewallTests
         Dim output As String = Start(folder)
         Assert.Equal(written, File.GetLastWriteTimeUtc(interop))
         AssertAllFour(output, folder)
+        Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub StartThatCannotWriteTheInteropFails()
+        Dim folder As String = NewFolder()
+        Directory.CreateDirectory(Path.Combine(folder, "Interop.NetFwTypeLib.dll"))
+        Assert.Equal("", Start(folder, 1))
         Directory.Delete(folder, True)
     End Sub
 End Class
