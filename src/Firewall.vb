@@ -55,16 +55,16 @@ Module Firewall
         objAuthApps = Nothing
 
         'Add Port
-        Dim objv3Port As NetFwTypeLib.INetFwOpenPort
-        Dim objv3Ports As NetFwTypeLib.INetFwOpenPorts
-        objv3Ports = fwProfile.GloballyOpenPorts
-        objv3Port = getInstance("INetOpenPort")
+        Dim objUdpPort As NetFwTypeLib.INetFwOpenPort
+        Dim objUdpPorts As NetFwTypeLib.INetFwOpenPorts
+        objUdpPorts = fwProfile.GloballyOpenPorts
+        objUdpPort = getInstance("INetOpenPort")
         ' One port number needs two entries, one for UDP and one for TCP.
-        objv3Port.Port = 5070
-        objv3Port.Protocol = NetFwTypeLib.NET_FW_IP_PROTOCOL_.NET_FW_IP_PROTOCOL_UDP
-        objv3Port.Name = "TekIVR SIP Signalling (UDP)"
-        objv3Ports.Add(objv3Port)
-        objv3Ports = Nothing
+        objUdpPort.Port = 5070
+        objUdpPort.Protocol = NetFwTypeLib.NET_FW_IP_PROTOCOL_.NET_FW_IP_PROTOCOL_UDP
+        objUdpPort.Name = "TekIVR SIP Signalling (UDP)"
+        objUdpPorts.Add(objUdpPort)
+        objUdpPorts = Nothing
 
 
         'Add Port
